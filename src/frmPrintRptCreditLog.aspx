@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="form_ReportForm_frmPrintRptCreditLog" %>
