@@ -146,9 +146,10 @@ Namespace Microsoft.Reporting.WebForms
             If format <> "Image" OrElse Not deviceInfo.Contains("<OutputFormat>EMF</OutputFormat>") Then Throw New NotSupportedException(format)
             warnings = {}
             Dim pageList As List(Of List(Of String)) = Pages(deviceInfo)
+            Dim width As Integer = CInt(Inches(deviceInfo, "PageWidth", 8.5) * 600), height As Integer = CInt(Inches(deviceInfo, "PageHeight", 11) * 600)
+            Dim left As Integer = CInt(Inches(deviceInfo, "MarginLeft", 0.25) * 600), top As Integer = CInt(Inches(deviceInfo, "MarginTop", 0.25) * 600)
             For i As Integer = 0 To pageList.Count - 1
-                Dim bytes As Byte() = Emf(pageList(i), CInt(Inches(deviceInfo, "PageWidth", 8.5) * 600), CInt(Inches(deviceInfo, "PageHeight", 11) * 600),
-                                          CInt(Inches(deviceInfo, "MarginLeft", 0.25) * 600), CInt(Inches(deviceInfo, "MarginTop", 0.25) * 600))
+                Dim bytes As Byte() = Emf(pageList(i), width, height, left, top)
                 createStream(Path.GetFileNameWithoutExtension(ReportPath) & "_" & (i + 1), "emf", Nothing, "image/emf", False).Write(bytes, 0, bytes.Length)
             Next
         End Sub
