@@ -379,7 +379,7 @@ Partial Class form_ReportForm_frmCreditLogRpt
                     MyParamList.Clear()
                     If vdtSubRpt.Rows.Count > 0 Then
                         insertIntoTempDataTable(vdtSubRpt, 0, arParamValue(2).ToString.Trim())
-                        vdtResult = getFailNumber(0, arParamValue(1).ToString.Trim())
+                        vdtResult = getFailNumber(0, arParamValue(1).ToString.Trim(), arParamValue(3).ToString.Trim())
                     End If
 
                 Else
@@ -391,7 +391,7 @@ Partial Class form_ReportForm_frmCreditLogRpt
                     MyParamList.Clear()
                     If vdtSubRpt.Rows.Count > 0 Then
                         insertIntoTempDataTable(vdtSubRpt, arParamValue(0).ToString.Trim(), arParamValue(2).ToString.Trim())
-                        vdtResult = getFailNumber(arParamValue(0).ToString.Trim(), arParamValue(1).ToString.Trim())
+                        vdtResult = getFailNumber(arParamValue(0).ToString.Trim(), arParamValue(1).ToString.Trim(), arParamValue(3).ToString.Trim())
                     End If
 
                 End If
@@ -439,7 +439,7 @@ Partial Class form_ReportForm_frmCreditLogRpt
         dtrow.EndEdit()
         mdsTempSub.Tables(0).Rows.Add(dtrow)
     End Sub
-    Private Function getFailNumber(ByVal vscheduleid As String, ByVal vdatesend As String) As DataTable
+    Private Function getFailNumber(ByVal vscheduleid As String, ByVal vdatesend As String, ByVal vmsg As String) As DataTable
         Dim vstrSql As String = ""
         Dim MyParamList As New Hashtable
         Dim dtResult As New DataTable
@@ -447,8 +447,9 @@ Partial Class form_ReportForm_frmCreditLogRpt
             ' contact is the recipient, followed by " (recipientid)" when the id is not empty. A
             ' status of 2 shows Fail and 0 shows Not Send Yet.
             vstrSql = "select concat(recipient,if(recipientid='','',concat(' (',recipientid,')'))) as contact, if(issend=2,'Fail','Not Send Yet') as `status` from tpsms.sms " & _
-            "where  (issend=0 or issend=2) and scheduleid = 0 and PlanSendDate=?date"
+            "where  (issend=0 or issend=2) and scheduleid = 0 and PlanSendDate=?date and msg=?msg"
             MyParamList.Add("?date", Format(CDate(vdatesend), "yyyy-MM-dd HH:mm:ss"))
+            MyParamList.Add("?msg", vmsg)
         Else
             vstrSql = "select concat(recipient,if(recipientid='','',concat(' (',recipientid,')'))) as contact, if(issend=2,'Fail','Not Send Yet') as `status` from tpsms.sms " & _
             "where  (issend=0 or issend=2) and scheduleid =?scheduleid"
@@ -521,6 +522,13 @@ Partial Class form_ReportForm_frmCreditLogRpt
 
             Next
         Catch ex As Exception
+            ' A failed render prints nothing: the pages made so far are closed and dropped, and the
+            ' error goes on to the caller.
+            For Each stream As Stream In m_streams
+                stream.Close()
+            Next
+            m_streams.Clear()
+            Throw
         End Try
     End Sub
 
@@ -532,11 +540,14 @@ Partial Class form_ReportForm_frmCreditLogRpt
     End Function
     ''' <summary>
     ''' Draws one page per call. m_currentPageIndex starts at 0 for a new page instance, and
-    ''' printing stops once every stream has been used.
+    ''' printing stops once every stream has been used. Each page's image and stream are closed
+    ''' once it is drawn.
     ''' </summary>
     Public Sub PrintPage(ByVal sender As Object, ByVal ev As PrintPageEventArgs)
         Dim pageImage As New Metafile(m_streams(m_currentPageIndex))
         ev.Graphics.DrawImage(pageImage, ev.PageBounds)
+        pageImage.Dispose()
+        m_streams(m_currentPageIndex).Close()
         m_currentPageIndex += 1
         ev.HasMorePages = (m_currentPageIndex < m_streams.Count)
     End Sub

@@ -68,6 +68,11 @@ Public Class CreditLogTests
         Dim scheduled As List(Of String) = Lines(PostBack(page, "__EVENTTARGET", "ReportViewer1", "__EVENTARGUMENT", "0"))
         Assert.Matches("^Saturday, December 05, 2026, 10:00:00 AM\|2\|Sched msg\|A,B$", scheduled(5))
         Assert.Equal({"contact|status", "B (id2)|Fail"}, scheduled.Skip(6))
+        ' Another unscheduled message at the same plan send date, failed to G, is not among this one's failures.
+        Using conn As New MySqlConnection(XDocument.Load(Path.Combine(Src, "Web.config")).Descendants("add").First().@connectionString)
+            conn.Open()
+            Call New MySqlCommand("insert into sms (scheduleid, PlanSendDate, msg, MsgType, recipient, recipientid, issend) values (0, '2026-12-06 11:30:00', 'Other msg', 1, 'G', '', 2)", conn).ExecuteNonQuery()
+        End Using
         Dim unscheduled As List(Of String) = Lines(PostBack(page, "__EVENTTARGET", "ReportViewer1", "__EVENTARGUMENT", "1"))
         Assert.Equal({"3|Free msg|C,D,E", "contact|status", "D|Not Send Yet"}, {unscheduled(5).Substring(unscheduled(5).IndexOf("|"c) + 1)}.Concat(unscheduled.Skip(6)))
     End Sub
