@@ -19,10 +19,7 @@ Partial Class form_ReportForm_frmCreditLogRpt
     Public m_streams As IList(Of System.IO.Stream)
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim dsCreditLogRpt As New DataSet
-        Dim iIdx As Integer = 1
         Dim DsReportSrc As ReportDataSource
-        Dim rptSqlstring As String = ""
         Dim vstrDateFrm As String
         Dim vstrDateTo As String
         Dim vstrRptName As String = ""
@@ -36,8 +33,8 @@ Partial Class form_ReportForm_frmCreditLogRpt
                 vstrRptName = "Credit Log List"
                 ' Request.QueryString returns Nothing for a missing key, so a request without
                 ' dateFrm or dateTo throws here.
-                vstrDateFrm = Format(CDate(Request.QueryString("dateFrm").ToString().Trim()), "dd MMMM yyyy")
-                vstrDateTo = Format(CDate(Request.QueryString("dateTo").ToString().Trim()), "dd MMMM yyyy")
+                vstrDateFrm = Format(CDate(Request.QueryString("dateFrm").Trim()), "dd MMMM yyyy")
+                vstrDateTo = Format(CDate(Request.QueryString("dateTo").Trim()), "dd MMMM yyyy")
 
                 DsReportSrc = GetRptSource(vstrRptName, vstrDateFrm, vstrDateTo)
                 ' SetParameters needs the report definition, so this runs only after GetRptSource
@@ -301,17 +298,14 @@ Partial Class form_ReportForm_frmCreditLogRpt
 
         Dim ParamList As New Hashtable
         Dim dtTest As New DataTable
-        Dim vstrRptSql As String
 
         Try
-            vstrRptSql = vstrSql
-
             ' The display dates are parsed again and rewritten as yyyy-MM-dd for the query
             ' parameters.
             ParamList.Add("?dateFrm", Format(CDate(vstrDateFrm), "yyyy-MM-dd"))
             ParamList.Add("?dateTo", Format(CDate(vstrDateTo), "yyyy-MM-dd"))
 
-            dbConn.execReader(vstrRptSql, ParamList, dtTest)
+            dbConn.execReader(vstrSql, ParamList, dtTest)
             ParamList.Clear()
 
             dbConn.Conn.Close()
@@ -353,7 +347,7 @@ Partial Class form_ReportForm_frmCreditLogRpt
             ' This checks only the first parameter. If it has no value, nothing is bound and the
             ' drillthrough report gets no data sources.
             If rptPrmInfoClnct.Item(0).Values.Count = 0 Then Exit Sub
-            arParamValue(viReaderRow) = rptPrmInfo.Values(0).ToString().Trim()
+            arParamValue(viReaderRow) = rptPrmInfo.Values(0).Trim()
             viReaderRow = viReaderRow + 1
             vblHaveRecord = True
         Next
@@ -362,7 +356,6 @@ Partial Class form_ReportForm_frmCreditLogRpt
             Dim vdtSubRpt As New DataTable
             Dim vstrSql As String = ""
             Dim MyParamList As New Hashtable
-            Dim mstrCust As String = ""
             MyParamList.Clear()
             Call mdtTempInitializationSub()
             mdsTempSub.Clear()
@@ -414,7 +407,6 @@ Partial Class form_ReportForm_frmCreditLogRpt
     ''' </summary>
     Private Sub insertIntoTempDataTable(ByVal vdtsubRpt As DataTable, ByVal vscheduleid As String, ByVal vstroutcredit As String)
         Dim ireader As Integer
-        Dim MyParamList As New Hashtable
         Dim mstrCust As String = ""
         Dim dtrow As DataRow
 
@@ -491,7 +483,6 @@ Partial Class form_ReportForm_frmCreditLogRpt
         Dim openFileName As String
         Dim popupScript As String
         openFileName = "frmPrintRptCreditLog.aspx"
-        popupScript = ""
         popupScript = "<script language='javascript'> window.open( '" + openFileName + "','_blank', 'menubar=0,toolbar=0, scrollbars=0, resizable=1,width=600, height=540,left=290,top=135');</script>"
         ' The popup opens after this postback renders, through a startup script registered under
         ' the key PopupScript.
@@ -510,7 +501,6 @@ Partial Class form_ReportForm_frmCreditLogRpt
         Try
             'Setup the report info
             Dim deviceInfo As String = "<DeviceInfo> <OutputFormat>EMF</OutputFormat> <PageWidth>8.5in</PageWidth> <PageHeight>11in</PageHeight> <MarginTop>0.25in</MarginTop> <MarginLeft>0.25in</MarginLeft> <MarginRight>0.25in</MarginRight> <MarginBottom>0.25in</MarginBottom></DeviceInfo>"
-            warnings = Nothing
             m_streams = New List(Of Stream)()
             'Render the report
             report.Render("Image", deviceInfo, AddressOf CreateStream, warnings)
