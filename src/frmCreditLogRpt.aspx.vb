@@ -297,7 +297,7 @@ Partial Class form_ReportForm_frmCreditLogRpt
     Public Function detail(ByVal vstrSql As String, ByVal vstrDateFrm As String, ByVal vstrDateTo As String) As DataTable
 
         Dim ParamList As New Hashtable
-        Dim dtTest As New DataTable
+        Dim dtResult As New DataTable
 
         Try
             ' The display dates are parsed again and rewritten as yyyy-MM-dd for the query
@@ -305,12 +305,12 @@ Partial Class form_ReportForm_frmCreditLogRpt
             ParamList.Add("?dateFrm", Format(CDate(vstrDateFrm), "yyyy-MM-dd"))
             ParamList.Add("?dateTo", Format(CDate(vstrDateTo), "yyyy-MM-dd"))
 
-            dbConn.execReader(vstrSql, ParamList, dtTest)
+            dbConn.execReader(vstrSql, ParamList, dtResult)
             ParamList.Clear()
 
             dbConn.Conn.Close()
 
-            Return dtTest
+            Return dtResult
         Catch ex As Exception
             dbConn.CloseConn()
             Throw ex
