@@ -93,14 +93,15 @@ Namespace Microsoft.Reporting.WebForms
         End Function
 
         ' A size in inches that deviceInfo gives, else the default (Letter, with margins of a quarter inch).
-        Private Shared Function Inches(deviceInfo As String, name As String, fallback As Double) As Double
+        Private Shared Function Inches(deviceInfo As String, name As String) As Double
             Dim m As Match = Regex.Match(If(deviceInfo, ""), "<" & name & ">([\d.]+)in<")
-            Return If(m.Success, Double.Parse(m.Groups(1).Value, System.Globalization.CultureInfo.InvariantCulture), fallback)
+            If m.Success Then Return Double.Parse(m.Groups(1).Value, System.Globalization.CultureInfo.InvariantCulture)
+            Return If(name = "PageWidth", 8.5, If(name = "PageHeight", 11, 0.25))
         End Function
 
         ' The lines as text, split into pages of 10-point text on 14-point lines.
         Private Function Pages(deviceInfo As String) As List(Of List(Of String))
-            Dim perPage As Integer = CInt(Math.Floor((Inches(deviceInfo, "PageHeight", 11) - Inches(deviceInfo, "MarginTop", 0.25) - Inches(deviceInfo, "MarginBottom", 0.25)) * 72 / 14))
+            Dim perPage As Integer = CInt(Math.Floor((Inches(deviceInfo, "PageHeight") - Inches(deviceInfo, "MarginTop") - Inches(deviceInfo, "MarginBottom")) * 72 / 14))
             Dim result As New List(Of List(Of String))
             For Each line In Lines()
                 If result.Count = 0 OrElse result.Last().Count = perPage Then result.Add(New List(Of String))
@@ -116,11 +117,12 @@ Namespace Microsoft.Reporting.WebForms
             fileNameExtension = "pdf"
             streams = {}
             warnings = {}
-            Dim width As Integer = CInt(Inches(deviceInfo, "PageWidth", 8.5) * 72), height As Integer = CInt(Inches(deviceInfo, "PageHeight", 11) * 72)
+            Dim width As Integer = CInt(Inches(deviceInfo, "PageWidth") * 72), height As Integer = CInt(Inches(deviceInfo, "PageHeight") * 72)
+            Dim left As Integer = CInt(Inches(deviceInfo, "MarginLeft") * 72), top As Integer = height - CInt(Inches(deviceInfo, "MarginTop") * 72)
             Dim objects As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>", "", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>"}
             Dim kids As New List(Of String)
             For Each page In Pages(deviceInfo)
-                Dim text As New StringBuilder("BT /F1 10 Tf 14 TL " & CInt(Inches(deviceInfo, "MarginLeft", 0.25) * 72) & " " & (height - CInt(Inches(deviceInfo, "MarginTop", 0.25) * 72)) & " Td")
+                Dim text As New StringBuilder("BT /F1 10 Tf 14 TL " & left & " " & top & " Td")
                 For Each line In page
                     text.Append(" (" & line.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)") & ") '")
                 Next
@@ -146,8 +148,8 @@ Namespace Microsoft.Reporting.WebForms
             If format <> "Image" OrElse Not deviceInfo.Contains("<OutputFormat>EMF</OutputFormat>") Then Throw New NotSupportedException(format)
             warnings = {}
             Dim pageList As List(Of List(Of String)) = Pages(deviceInfo)
-            Dim width As Integer = CInt(Inches(deviceInfo, "PageWidth", 8.5) * 600), height As Integer = CInt(Inches(deviceInfo, "PageHeight", 11) * 600)
-            Dim left As Integer = CInt(Inches(deviceInfo, "MarginLeft", 0.25) * 600), top As Integer = CInt(Inches(deviceInfo, "MarginTop", 0.25) * 600)
+            Dim width As Integer = CInt(Inches(deviceInfo, "PageWidth") * 600), height As Integer = CInt(Inches(deviceInfo, "PageHeight") * 600)
+            Dim left As Integer = CInt(Inches(deviceInfo, "MarginLeft") * 600), top As Integer = CInt(Inches(deviceInfo, "MarginTop") * 600)
             For i As Integer = 0 To pageList.Count - 1
                 Dim bytes As Byte() = Emf(pageList(i), width, height, left, top)
                 createStream(Path.GetFileNameWithoutExtension(ReportPath) & "_" & (i + 1), "emf", Nothing, "image/emf", False).Write(bytes, 0, bytes.Length)
