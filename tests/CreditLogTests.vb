@@ -8,13 +8,14 @@ Imports MySql.Data.MySqlClient
 ''' </summary>
 Public Class CreditLogTests
     Private Shared ReadOnly Src As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src"))
+    Private Shared ReadOnly ConnectionString As String = XDocument.Load(Path.Combine(Src, "Web.config")).Descendants("add").First().@connectionString
     Private Const Report As String = "frmCreditLogRpt.aspx?dateFrm=2026-12-01&dateTo=2026-12-31"
     Private ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()}) With {.BaseAddress = New Uri("http://127.0.0.1:8080/")}
 
     ' A scheduled Standard message to A (sent) and B (failed), an unscheduled Unicode one to C (sent),
     ' D (not sent yet) and E (sent), and a scheduled one that failed to F.
     Public Sub New()
-        Using conn As New MySqlConnection(XDocument.Load(Path.Combine(Src, "Web.config")).Descendants("add").First().@connectionString)
+        Using conn As New MySqlConnection(ConnectionString)
             conn.Open()
             Call New MySqlCommand("delete from sms", conn).ExecuteNonQuery()
             For Each row In {(7, "2026-12-05 10:00:00", "Sched msg", 0, "A", "", 1), (7, "2026-12-05 10:00:00", "Sched msg", 0, "B", "id2", 2),
@@ -69,7 +70,7 @@ Public Class CreditLogTests
         Assert.Matches("^Saturday, December 05, 2026, 10:00:00 AM\|2\|Sched msg\|A,B$", scheduled(5))
         Assert.Equal({"contact|status", "B (id2)|Fail"}, scheduled.Skip(6))
         ' Another unscheduled message at the same plan send date, failed to G, is not among this one's failures.
-        Using conn As New MySqlConnection(XDocument.Load(Path.Combine(Src, "Web.config")).Descendants("add").First().@connectionString)
+        Using conn As New MySqlConnection(ConnectionString)
             conn.Open()
             Call New MySqlCommand("insert into sms (scheduleid, PlanSendDate, msg, MsgType, recipient, recipientid, issend) values (0, '2026-12-06 11:30:00', 'Other msg', 1, 'G', '', 2)", conn).ExecuteNonQuery()
         End Using
